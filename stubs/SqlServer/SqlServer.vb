@@ -53,7 +53,7 @@ Public Module SqlServer
                         Case &H10 ' LOGIN7: any login is taken
                             r.BaseStream.Position = 8
                             size = r.ReadInt32()
-                            EnvChange(w, 7, {5, 9, 4, &HD0, 0, &H34, 0})
+                            EnvChange(w, 7, {CByte(5)}.Concat(Collation).Concat({CByte(0)}).ToArray())
                             EnvChange(w, 4, VarChar(size.ToString()).Concat(VarChar(size.ToString())).ToArray())
                             w.Write(CByte(&HAD))
                             w.Write(CShort(10 + 2 * 9))
