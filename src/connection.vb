@@ -34,6 +34,7 @@ Public Class connection
         Catch ex As Exception
             sqlConn.Close()
             retval = False
+            Throw
         Finally
             sqlConn.Close()
         End Try
@@ -58,6 +59,7 @@ Public Class connection
             sqlAdapter.Fill(dTable)
         Catch ex As Exception
             sqlConn.Close()
+            Throw
         Finally
             sqlConn.Close()
         End Try
@@ -82,6 +84,7 @@ Public Class connection
         Catch ex As Exception
             sqlConn.Close()
             retval = False
+            Throw
         Finally
             sqlConn.Close()
         End Try

@@ -39,16 +39,18 @@ Public Class SyncTests
     End Sub
 
     <Fact>
-    Public Sub TransactStoresNothingForAnEmptyDisbursementOrAnUnknownTagname()
+    Public Sub TransactStoresNothingForAnEmptyDisbursementAnUnknownTagnameOrARefusedRow()
         Assert.Equal("success", Web.transact(Conn, "CASH DISBURSEMENT : ", "[]", "empty", "1", "B"))
         Assert.Equal("success", Web.transact(Conn, "LOANS : ", "[{""cdid"":""1""}]", "empty", "1", "B"))
+        Assert.StartsWith("failed : ", Web.transact(Conn, "CASH DISBURSEMENT : ", "[{""cdid"":""1"",""cddate"":""someday""}]", "empty", "1", "B"))
         Assert.Equal("[]", Web.retrieve(Conn, "CASH DISBURSEMENT : ", "", "", "", "empty", "1", "B"))
         Assert.StartsWith("failed : ", Web.transact(Conn, "CASH IN : ", "{""cashinid"":""1""}", "empty", "1", "B"))
     End Sub
 
     <Fact>
-    Public Sub RetrieveFailsOnAConnWithoutItsParts()
+    Public Sub RetrieveFailsOnAConnWithoutItsPartsOrABadSyncDate()
         Assert.Equal("failed : Index was outside the bounds of the array.", Web.retrieve("127.0.0.1", "CASH IN : ", "", "", "", "1", "1", "B"))
+        Assert.StartsWith("failed : ", Web.retrieve(Conn, "CASH IN : ", "someday", "", "", "1", "1", "B"))
     End Sub
 
     <Fact>
