@@ -47,6 +47,8 @@ Public Class Service
                 Dim result As String = transaction.insert(conn, tagname, "warehouses_pc_type", jsontable, branchid, warehouseid, branchtype)
             ElseIf tagname.Equals("VENDORS : ") Then
                 Dim result As String = transaction.insert(conn, tagname, "vendor_pc_type", jsontable, branchid, warehouseid, branchtype)
+            Else
+                Throw New Exception("Unknown tagname : " & tagname.Trim)
             End If
             Return "success"
         Catch ex As Exception

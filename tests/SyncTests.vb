@@ -39,9 +39,9 @@ Public Class SyncTests
     End Sub
 
     <Fact>
-    Public Sub TransactStoresNothingForAnEmptyDisbursementAnUnknownTagnameOrARefusedRow()
+    Public Sub TransactSucceedsOnAnEmptyDisbursementAndFailsWhereNothingIsStored()
         Assert.Equal("success", Web.transact(Conn, "CASH DISBURSEMENT : ", "[]", "empty", "1", "B"))
-        Assert.Equal("success", Web.transact(Conn, "LOANS : ", "[{""cdid"":""1""}]", "empty", "1", "B"))
+        Assert.Equal("failed : Unknown tagname : LOANS :", Web.transact(Conn, "LOANS : ", "[{""cdid"":""1""}]", "empty", "1", "B"))
         Assert.StartsWith("failed : ", Web.transact(Conn, "CASH DISBURSEMENT : ", "[{""cdid"":""1"",""cddate"":""someday""}]", "empty", "1", "B"))
         Assert.Equal("[]", Web.retrieve(Conn, "CASH DISBURSEMENT : ", "", "", "", "empty", "1", "B"))
         Assert.StartsWith("failed : ", Web.transact(Conn, "CASH IN : ", "{""cashinid"":""1""}", "empty", "1", "B"))
