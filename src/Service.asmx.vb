@@ -17,11 +17,7 @@ Public Class Service
     <WebMethod()> _
     Public Function retrieve(ByVal conn As String, ByVal tagname As String, ByVal datecreatedsync As String, ByVal dateupdatedsync As String, ByVal dateapprovedsync As String, ByVal branchid As String, ByVal warehouseid As String, ByVal branchtype As String) As String
         Try
-            Dim jsonstr As String = ""
-            Dim dt As New DataTable
-            dt = transaction.retrieve(conn, tagname, datecreatedsync, dateupdatedsync, dateapprovedsync, branchid, warehouseid, branchtype)
-            jsonstr = convertToJSON(dt)
-            Return jsonstr
+            Return convertToJSON(transaction.retrieve(conn, tagname, datecreatedsync, dateupdatedsync, dateapprovedsync, branchid, warehouseid, branchtype))
         Catch ex As Exception
             Dim str As String = "failed : " & ex.Message
             Return str
@@ -31,22 +27,20 @@ Public Class Service
     <WebMethod()> _
     Public Function transact(ByVal conn As String, ByVal tagname As String, ByVal jsonstring As String, ByVal branchid As String, ByVal warehouseid As String, ByVal branchtype As String) As String
         Try
-            Dim jsontable As New DataTable
-            jsontable = JsonConvert.DeserializeObject(Of DataTable)(jsonstring)
-            Dim ret As String = ""
+            Dim jsontable As DataTable = JsonConvert.DeserializeObject(Of DataTable)(jsonstring)
             If tagname.Equals("CASH IN : ") Or tagname.Equals("CASH TRANSFER : ") Or tagname.Equals("CASH RETURN : ") Then
-                Dim result As String = transaction.insert(conn, tagname, "cashflow_pc_type", jsontable, branchid, warehouseid, branchtype)
+                transaction.insert(conn, tagname, "cashflow_pc_type", jsontable, branchid, warehouseid, branchtype)
 
             ElseIf tagname.Equals("CASH DISBURSEMENT : ") Then
                 If jsontable.Rows.Count <> 0 Then
-                    Dim result As String = transaction.insert(conn, tagname, "cashdisbursement_pc_type", jsontable, branchid, warehouseid, branchtype)
+                    transaction.insert(conn, tagname, "cashdisbursement_pc_type", jsontable, branchid, warehouseid, branchtype)
                 End If
             ElseIf tagname.Equals("EXPENSES : ") Then
-                Dim result As String = transaction.insert(conn, tagname, "expenses_pc_type", jsontable, branchid, warehouseid, branchtype)
+                transaction.insert(conn, tagname, "expenses_pc_type", jsontable, branchid, warehouseid, branchtype)
             ElseIf tagname.Equals("ACCOUNTS : ") Then
-                Dim result As String = transaction.insert(conn, tagname, "warehouses_pc_type", jsontable, branchid, warehouseid, branchtype)
+                transaction.insert(conn, tagname, "warehouses_pc_type", jsontable, branchid, warehouseid, branchtype)
             ElseIf tagname.Equals("VENDORS : ") Then
-                Dim result As String = transaction.insert(conn, tagname, "vendor_pc_type", jsontable, branchid, warehouseid, branchtype)
+                transaction.insert(conn, tagname, "vendor_pc_type", jsontable, branchid, warehouseid, branchtype)
             Else
                 Throw New Exception("Unknown tagname : " & tagname.Trim)
             End If
@@ -60,11 +54,7 @@ Public Class Service
     <WebMethod()> _
     Public Function getdatesync(ByVal conn As String, ByVal tagname As String, ByVal branchid As String, ByVal warehouseid As String, ByVal branchtype As String) As String
         Try
-            Dim jsonstr As String = ""
-            Dim dt As New DataTable
-            dt = transaction.retrievedatesync(conn, tagname, branchid, warehouseid, branchtype)
-            jsonstr = convertToJSON(dt)
-            Return jsonstr
+            Return convertToJSON(transaction.retrievedatesync(conn, tagname, branchid, warehouseid, branchtype))
         Catch ex As Exception
             Dim str As String = "failed : " & ex.Message
             Return str
