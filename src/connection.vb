@@ -33,7 +33,6 @@ Public Class connection
             retval = sqlCommand.ExecuteNonQuery > 0
         Catch ex As Exception
             sqlConn.Close()
-            retval = False
             Throw
         Finally
             sqlConn.Close()
@@ -83,7 +82,6 @@ Public Class connection
             retval = sqlCommand.ExecuteNonQuery > 0
         Catch ex As Exception
             sqlConn.Close()
-            retval = False
             Throw
         Finally
             sqlConn.Close()
