@@ -130,7 +130,7 @@ Public Class Service
     End Function
 
     Private Function convertToJSON(ByVal dTable As DataTable) As String
-        Dim sb As JavaScriptSerializer = New JavaScriptSerializer()
+        Dim serializer As JavaScriptSerializer = New JavaScriptSerializer()
         Dim parentRow As List(Of Dictionary(Of String, Object)) = New List(Of Dictionary(Of String, Object))()
         Dim childRow As Dictionary(Of String, Object) = Nothing
         Dim col As DataColumn
@@ -152,8 +152,8 @@ Public Class Service
             Next
             parentRow.Add(childRow)
         Next
-        sb.MaxJsonLength = Integer.MaxValue
-        Return sb.Serialize(parentRow)
+        serializer.MaxJsonLength = Integer.MaxValue
+        Return serializer.Serialize(parentRow)
     End Function
 
 End Class
